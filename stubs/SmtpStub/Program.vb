@@ -36,7 +36,8 @@ Module Program
         services.Add(New FileMessageStore())
         services.Add(New DelegatingUserAuthenticator(Function(user As String, pass As String) user = account AndAlso pass = password))
         Dim server As New SmtpServer.SmtpServer(options, services)
+        Dim running = server.StartAsync(CancellationToken.None)
         Console.WriteLine("listening on 127.0.0.1:25")
-        server.StartAsync(CancellationToken.None).Wait()
+        running.Wait()
     End Sub
 End Module
