@@ -70,13 +70,16 @@ Module Module1
                         End If
                     End If
                 End If
-                SmtpClient.Send(email)
-                ' Disposing the message releases the attachment's open file, so the copy can be
-                ' deleted next.
-                email.Dispose()
-                If AttachmentName <> "" Then
-                    If File.Exists(Environment.CurrentDirectory & "\" & AttachmentName) Then File.Delete(Environment.CurrentDirectory & "\" & AttachmentName)
-                End If
+                Try
+                    SmtpClient.Send(email)
+                Finally
+                    ' Disposing the message releases the attachment's open file, so the copy can be
+                    ' deleted next, whether the send succeeded or not.
+                    email.Dispose()
+                    If AttachmentName <> "" AndAlso File.Exists(AttachmentPath) Then
+                        If File.Exists(Environment.CurrentDirectory & "\" & AttachmentName) Then File.Delete(Environment.CurrentDirectory & "\" & AttachmentName)
+                    End If
+                End Try
                 ' Only the exact, case-sensitive "Yes" prints status. Otherwise failures stay
                 ' silent.
                 If ThrowMsg = "Yes" Then Console.WriteLine("Email erfolgreich verschickt")

@@ -100,15 +100,20 @@ Public Class JobTests
 
     <Fact>
     Public Sub FileErrorPaths()
-        ' A path to no file: the mail goes without attachment.
-        RunPnEmail(MailArgs("no file", "pw", Path.Combine(WorkDir, "missing.bin"), "missing.bin"))
+        ' A path to no file: the mail goes without attachment, and a file of that name is left alone.
+        File.WriteAllText(Path.Combine(WorkDir, "missing.bin"), "mine")
+        RunPnEmail(MailArgs("no file", "pw", Path.Combine(WorkDir, "in", "missing.bin"), "missing.bin"))
         Assert.DoesNotContain("missing.bin", Assert.Single(Received("no file")))
+        Assert.True(File.Exists(Path.Combine(WorkDir, "missing.bin")))
         ' A file of that name already in the working directory: the copy throws, nothing is sent.
         Dim source = Path.Combine(Directory.CreateDirectory(Path.Combine(WorkDir, "in")).FullName, "data.txt")
         File.WriteAllText(source, "new")
         File.WriteAllText(Path.Combine(WorkDir, "report.txt"), "old")
         Assert.StartsWith("Fehler: ", RunPnEmail(MailArgs("name taken", "pw", source, "report.txt", "Yes")))
         Assert.Empty(Received("name taken"))
+        ' A failed send still deletes the copy.
+        Assert.StartsWith("Fehler: ", RunPnEmail(MailArgs("failed", "bad", source, "copy.txt", "Yes")))
+        Assert.False(File.Exists(Path.Combine(WorkDir, "copy.txt")))
     End Sub
 
     <Fact>
