@@ -7,11 +7,11 @@ Module Module1
     Dim SmtpServer, Account, Password, FromEmail, ToEmail, Subject, Body, ThrowMsg, AttachmentPath, AttachmentName As String
     Sub Main()
         If Environment.GetCommandLineArgs.Count <> 1 Then
-            Dim a As Integer
-            ' Index 0 is the program path, so a starts at 0 to skip it. Arguments are positional
-            ' and must keep this order.
+            Dim argIndex As Integer
+            ' Index 0 is the program path, so argIndex starts at 0 to skip it. Arguments are
+            ' positional and must keep this order.
             For Each arg As String In Environment.GetCommandLineArgs
-                Select Case a
+                Select Case argIndex
                     Case 1
                         SmtpServer = arg
                     Case 2
@@ -33,7 +33,7 @@ Module Module1
                     Case 10
                         ThrowMsg = arg
                 End Select
-                a += 1
+                argIndex += 1
             Next
             ' In VB, a field never assigned (Nothing) compares equal to "", so any missing
             ' required argument ends silently.
