@@ -4,7 +4,7 @@ Imports System.Net.Mail
 Imports System.Net
 
 Module Module1
-    Dim SmtpServer, Account, Password, FromEmail, ToEmail, Subject, Body, ThrowMsg, AttachmentPath, AttachmentName As String
+    Dim SmtpServer, Account, Password, FromEmail, ToEmail, Subject, Body, ShowMessage, AttachmentPath, AttachmentName As String
     Sub Main()
         If Environment.GetCommandLineArgs.Count <> 1 Then
             Dim argIndex As Integer
@@ -31,7 +31,7 @@ Module Module1
                     Case 9
                         AttachmentName = arg
                     Case 10
-                        ThrowMsg = arg
+                        ShowMessage = arg
                 End Select
                 argIndex += 1
             Next
@@ -82,9 +82,9 @@ Module Module1
                 End Try
                 ' Only the exact, case-sensitive "Yes" prints status. Otherwise failures stay
                 ' silent.
-                If ThrowMsg = "Yes" Then Console.WriteLine("Email erfolgreich verschickt")
+                If ShowMessage = "Yes" Then Console.WriteLine("Email erfolgreich verschickt")
             Catch ex As Exception
-                If ThrowMsg = "Yes" Then Console.WriteLine("Fehler: " & ex.Message)
+                If ShowMessage = "Yes" Then Console.WriteLine("Fehler: " & ex.Message)
             End Try
         End If
     End Sub
