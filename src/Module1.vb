@@ -62,9 +62,7 @@ Module Module1
                         ' directory throws and the mail is not sent.
                         info.CopyTo(Environment.CurrentDirectory & "\" & AttachmentName)
                         If File.Exists(Environment.CurrentDirectory & "\" & AttachmentName) Then
-                            Dim attachment1 As System.Net.Mail.Attachment
-                            attachment1 = New System.Net.Mail.Attachment(Environment.CurrentDirectory & "\" & AttachmentName)
-                            email.Attachments.Add(attachment1)
+                            email.Attachments.Add(New Attachment(Environment.CurrentDirectory & "\" & AttachmentName))
                             ' The copy is the only attachment, so index 0 is the one just added.
                             email.Attachments(0).Name = AttachmentName
                         End If
